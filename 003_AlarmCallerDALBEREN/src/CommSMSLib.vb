@@ -1543,6 +1543,7 @@ CatchError:
             Else
                 mForm.Comm.Output = tmpATCommand & tmpATCommandEOL
                 tmpIsSuccessSendCommand = True
+                m_ErrorCode = 0
             End If
             If tmpIsSuccessSendCommand Then
                 tmpListenResult = Space(0)
@@ -1565,7 +1566,7 @@ CatchError:
                     Else
 
                         If mForm.Comm.InBufferCount > 0 Then
-                            tmpListenResult = tmpListenResult & System.Text.Encoding.ASCII.GetBytes(mForm.Comm.Input)
+                            tmpListenResult = tmpListenResult & System.Text.Encoding.ASCII.GetString(mForm.Comm.Input)
                         End If
 
                     End If
