@@ -45,15 +45,14 @@ Namespace Global.AlarmCallerSCFCSharp
             Dim index As Integer = 0
             Do While index < count
                 Dim character As Char = "?"c
+                Dim extension As Integer = -1
                 If GSMBytes(index) = 27 AndAlso index + 1 < count Then
                     ' An escape code with no extension character stands for its default-alphabet one.
                     index += 1
-                    Dim extension As Integer = Array.IndexOf(GSMExtensionCodes, GSMBytes(index))
-                    If extension >= 0 Then
-                        character = GSMExtensionChars(extension)
-                    ElseIf GSMBytes(index) < 128 Then
-                        character = GSMAlphabet(GSMBytes(index))
-                    End If
+                    extension = Array.IndexOf(GSMExtensionCodes, GSMBytes(index))
+                End If
+                If extension >= 0 Then
+                    character = GSMExtensionChars(extension)
                 ElseIf GSMBytes(index) < 128 Then
                     character = GSMAlphabet(GSMBytes(index))
                 End If

@@ -28,7 +28,7 @@ Public Class RuleTests
 
         Dim gsm As String = Nothing
         GSMASCIIUtil.Unicode2GSMCode("@_$[OK" & vbCrLf, gsm, "")
-        Assert.Equal(New String() {ChrW(0), ChrW(17), ChrW(2), ChrW(27), ChrW(60), "O", "K", vbCr, vbLf}, gsm.Select(Function(c) CStr(c)))
+        Assert.Equal(ChrW(0) & ChrW(17) & ChrW(2) & ChrW(27) & ChrW(60) & "OK" & vbCrLf, gsm)
     End Sub
 
     ''' <summary>
