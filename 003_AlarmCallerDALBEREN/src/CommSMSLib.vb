@@ -400,11 +400,13 @@ Partial Public Class CommSMS
     End Function
 
     ''' <summary>
-    ''' mForm is released only when the port was open; a closed port leaves the form in place.
+    ''' mForm is disposed and released only when the port was open; a closed port leaves the form in
+    ''' place.
     ''' </summary>
     Public Sub Terminate()
         If mForm.Comm.PortOpen Then
             CommSMSMain.CloseMSComm(mForm.Comm)
+            mForm.Dispose()
             mForm = Nothing
         End If
         If CommSMSGlobal.DebugMode > 0 Then
@@ -828,8 +830,8 @@ Partial Public Class CommSMS
         ReadSMSFromSIM = result
     End Function
     ''' <summary>
-    ''' The payload starts at RecvData(10) and is copied into SMSBytes from index 1, leaving index 0
-    ''' zero.
+    ''' The payload starts at RecvData(10) and is copied into SMSBytes from index 0. It holds the
+    ''' ASCII text that WriteSMSToNVRAM stores.
     ''' </summary>
     Private Function ReadSMSFromNVRAM(ByVal Index As Integer, ByRef SMS As String) As Boolean
         Dim RecvData() As Byte
@@ -862,16 +864,15 @@ Partial Public Class CommSMS
                 tmpRecvdataLength = 0
                 For RecvLoop = 10 To RecvLen
                     tmpRecvdataLength = tmpRecvdataLength + 1
-                    SMSBytes(tmpRecvdataLength) = RecvData(RecvLoop)
+                    SMSBytes(tmpRecvdataLength - 1) = RecvData(RecvLoop)
                 Next
 
-                ReDim Preserve SMSBytes(tmpRecvdataLength)
-                SMS = System.Text.Encoding.Unicode.GetString(SMSBytes)
+                ReDim Preserve SMSBytes(tmpRecvdataLength - 1)
+                SMS = System.Text.Encoding.ASCII.GetString(SMSBytes)
                 Dim IsEng() As Byte = System.Text.Encoding.ASCII.GetBytes(SMS)
-                SMS = System.Text.Encoding.Unicode.GetString(IsEng)
-                ' Text is cut before the first NUL; a decoded string without one makes Mid raise
-                ' an ArgumentException.
-                SMS = Mid(SMS, 1, InStr(1, SMS, vbNullChar) - 1)
+                SMS = System.Text.Encoding.ASCII.GetString(IsEng)
+                ' Text is cut before the first NUL, when there is one.
+                If InStr(1, SMS, vbNullChar) > 0 Then SMS = Mid(SMS, 1, InStr(1, SMS, vbNullChar) - 1)
             End If
         End If
         If result Then

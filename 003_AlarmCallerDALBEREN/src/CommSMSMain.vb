@@ -58,7 +58,7 @@ Module CommSMSMain
         Dim i As Integer
         Dim tmpReceive As String
 
-        ReDim aBuf(lenBuffer + 1)
+        ReDim aBuf(lenBuffer - 1)
 
         ' Any error while draining or writing ends in the handler and returns False.
         On Error GoTo Errorhandler
@@ -70,7 +70,7 @@ Module CommSMSMain
             tmpReceive = tmpMsComm.Input
         End If
         For i = 1 To lenBuffer
-            aBuf(i) = aBuffer(i)
+            aBuf(i - 1) = aBuffer(i)
         Next
         tmpMsComm.Output = Microsoft.VisualBasic.Compatibility.VB6.Support.CopyArray(aBuf)
         Return True
@@ -265,7 +265,9 @@ Errorhandler:
         While IsContinue
             System.Windows.Forms.Application.DoEvents()
 
-            CommWrite(tmpMsComm, aData, aData_l + 2)
+            If Not CommWrite(tmpMsComm, aData, aData_l + 2) Then
+                Return False
+            End If
 
             'receive response header data
             ' read new command

@@ -6,14 +6,14 @@ Module CommSMSUtil
     '* 建立連線，傳入參數為MSComm物件，回傳參數為是否連線成功
     '* '*******************************************************************
     Function OpenComm(ByVal tmpMsComm As AxMSCommLib.AxMSComm) As Boolean
-        ' Valid MSComm port numbers are 1 to 255. After the warning and the debugger break,
-        ' execution still goes on to close and open the port.
+        ' Valid MSComm port numbers are 1 to 255. After the warning, and a break when a debugger is
+        ' attached, execution still goes on to close and open the port.
         If (tmpMsComm.CommPort <= 0) Or (tmpMsComm.CommPort > 255) Then
             MsgBox("Unable to connect to Device." & vbCrLf & "Please check cable connection and communicaiton parameter settings.", MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, "Communicaiton Error")
             If (DebugMode > 0) Then
                 MsgBox("Error Communication PortCommPort = " & tmpMsComm.CommPort & "Communication Port is belong 0 to 255.", MsgBoxStyle.Critical, "CommUtil:OpenComm")
             End If
-            System.Diagnostics.Debugger.Break()
+            If System.Diagnostics.Debugger.IsAttached Then System.Diagnostics.Debugger.Break()
         End If
         ' Closing first means the open below always starts from a closed port. Setting PortOpen on
         ' a port that is already open would raise an error, and the function would return False.

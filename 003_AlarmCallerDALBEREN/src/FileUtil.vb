@@ -27,7 +27,7 @@ Module FileUtil
         DirPath = FSO.GetAbsolutePathName(DirPath)
         On Error GoTo 0
         If FSO.FolderExists(DirPath) Then
-            FSO.DeleteFile(DirPath)
+            FSO.DeleteFolder(DirPath)
         End If
         On Error GoTo Folder_Error
         ' FSO.CreateFolder makes only one level and fails if the parent is missing, so nested
@@ -58,11 +58,11 @@ Folder_Error:
         DirPath = FSO.GetAbsolutePathName(DirPath)
         On Error GoTo 0
         If FSO.FolderExists(DirPath) Then
-            FSO.DeleteFile(DirPath)
+            FSO.DeleteFolder(DirPath)
             On Error GoTo Folder_Error
             FSO.CreateFolder(DirPath)
             On Error GoTo 0
-            Exit Function
+            Return True
         End If
 
         PathX = Split(DirPath, "\")

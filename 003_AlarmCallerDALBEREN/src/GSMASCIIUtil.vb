@@ -39,7 +39,7 @@ Module GSMASCIIUtil
         tmpASCIICodeBytes = System.Text.Encoding.ASCII.GetBytes(tmpUnicodeStr)
         ReturnValue = AlarmCallerSCFCSharp.SIMUtil.ASCIIToGSMBytes(tmpASCIICodeBytes, tmpGSMCodeBytes)
         tmpGSMCodeStr = System.Text.Encoding.ASCII.GetString(tmpGSMCodeBytes)
-        Return 0
+        Return ReturnValue > 0
 
     End Function
 

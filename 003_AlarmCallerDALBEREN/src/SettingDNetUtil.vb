@@ -45,9 +45,9 @@ Module SettingDNetUtil
                         blnSectionFound = True
                     End If
                 Else
-                    ' A line starting with "[" ends the section, so a same-named key in a later
-                    ' section is never read.
-                    If strLine.StartsWith("[") Then
+                    ' A line starting with "[", after any indent, ends the section, so a same-named
+                    ' key in a later section is never read.
+                    If Trim(strLine).StartsWith("[") Then
                         Exit For
 
                     End If
@@ -120,7 +120,8 @@ Module SettingDNetUtil
                     If (Len(strTmp2) > 0) And (UCase$(Trim$(strTmp2)) = UCase$(tmpSection)) Then
                         blnSectionFound = True
                     End If
-                Else
+                End If
+                If blnSectionFound Then
                     If SplitSettingLine(strLine, strKey, strValue, strRemark) Then
                         If UCase$(tmpKey) = UCase$(strKey) Then
                             ' The remark is kept as split, so "Port = 5 // serial" becomes "Port=7
@@ -140,9 +141,9 @@ Module SettingDNetUtil
                         End If
                     End If
 
-                    ' This is a non-matching line in the section. If it is the last line of the
-                    ' text, the new key is appended after it, and ary2str turns the embedded CRLF
-                    ' into a separate line.
+                    ' This is the section's header or a non-matching line in it. If it is the last
+                    ' line of the text, the new key is appended after it, and ary2str turns the
+                    ' embedded CRLF into a separate line.
                     If i = aryLineText.GetUpperBound(0) Then
                         aryLineText(i) = aryLineText(i) & vbCrLf & tmpKey & "=" & tmpValue
                         blnKeyFound = True

@@ -48,7 +48,7 @@ Module Gateway
 
     ''' <summary>
     ''' Reads frames (slave, function, data, CRC low byte first) and answers those whose CRC holds.
-    ''' Bytes outside a frame, such as the 0x00 that CommWrite puts before and after each, are skipped.
+    ''' Bytes outside a frame are skipped.
     ''' </summary>
     Private Sub ServeGateway(ByVal stream As Stream)
         Dim modem As New Modem()

@@ -1,5 +1,5 @@
 ' Replacement for the Scripting runtime (FileSystemObject, TextStream, IOMode), which can't be had
-' here: the members that CommSMS and CommSMSMain call, over System.IO.
+' here: the members that CommSMS, CommSMSMain and FileUtil call, over System.IO.
 Namespace Scripting
 
     Public Enum IOMode
@@ -18,6 +18,35 @@ Namespace Scripting
         Public Function GetParentFolderName(ByVal Path As String) As String
             Return If(System.IO.Path.GetDirectoryName(Path), "")
         End Function
+
+        Public Function FolderExists(ByVal FolderSpec As String) As Boolean
+            Return System.IO.Directory.Exists(FolderSpec)
+        End Function
+
+        ''' <summary>
+        ''' Makes one folder; it fails when the folder is already there or its parent isn't.
+        ''' </summary>
+        Public Sub CreateFolder(ByVal Path As String)
+            If System.IO.Directory.Exists(Path) OrElse Not System.IO.Directory.Exists(System.IO.Path.GetDirectoryName(Path)) Then
+                Throw New System.IO.IOException("Cannot create folder " & Path)
+            End If
+            System.IO.Directory.CreateDirectory(Path)
+        End Sub
+
+        ''' <summary>
+        ''' Deletes the folder with all it holds.
+        ''' </summary>
+        Public Sub DeleteFolder(ByVal FolderSpec As String)
+            System.IO.Directory.Delete(FolderSpec, True)
+        End Sub
+
+        ''' <summary>
+        ''' Deletes a file; a path that names no file, a folder's included, fails.
+        ''' </summary>
+        Public Sub DeleteFile(ByVal FileSpec As String)
+            If Not System.IO.File.Exists(FileSpec) Then Throw New System.IO.FileNotFoundException("File not found", FileSpec)
+            System.IO.File.Delete(FileSpec)
+        End Sub
 
         Public Function CreateTextFile(ByVal FileName As String) As TextStream
             Return New TextStream(New System.IO.StreamWriter(FileName, False))
