@@ -869,8 +869,6 @@ Partial Public Class CommSMS
 
                 ReDim Preserve SMSBytes(tmpRecvdataLength - 1)
                 SMS = System.Text.Encoding.ASCII.GetString(SMSBytes)
-                Dim IsEng() As Byte = System.Text.Encoding.ASCII.GetBytes(SMS)
-                SMS = System.Text.Encoding.ASCII.GetString(IsEng)
                 ' Text is cut before the first NUL, when there is one.
                 If InStr(1, SMS, vbNullChar) > 0 Then SMS = Mid(SMS, 1, InStr(1, SMS, vbNullChar) - 1)
             End If
