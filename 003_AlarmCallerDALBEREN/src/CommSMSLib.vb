@@ -928,7 +928,7 @@ Partial Public Class CommSMS
         'Return Value 
         If Not SendSuccess Then
             m_ErrorCode = 1
-            If mRecvLen = 5 Then
+            If mRecvLen >= 5 Then
                 If RecvData(2) = SendData(2) + &H80 Then
                     Select Case RecvData(3)
                         Case &H1, &H4
@@ -996,7 +996,7 @@ Partial Public Class CommSMS
         'Return Value
         If Not SendSuccess Then
             m_ErrorCode = 1
-            If tmp_TotalLength = 5 Then
+            If tmp_TotalLength >= 5 Then
                 If RecvData(2) = SendData(2) + &H80 Then
                     Select Case RecvData(3)
                         Case &H1, &H4
