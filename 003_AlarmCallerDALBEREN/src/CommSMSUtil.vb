@@ -53,44 +53,32 @@ Error_Occured:
 
     Function GetMSCommInfo(ByVal tmpMsComm As AxMSCommLib.AxMSComm) As String
 
-        Dim ReadCurrentIOState As String
-        ReadCurrentIOState = tmpMsComm.Settings
-
-        Return ReadCurrentIOState
+        Return tmpMsComm.Settings
     End Function
     '*******************************************************************
     '* 取得讀入緩衝區字元的個數
     '* '*******************************************************************
     Function GetInBufferChars(ByVal tmpMsComm As AxMSCommLib.AxMSComm) As Integer
-        Dim nInBufferCount As Integer
-        nInBufferCount = tmpMsComm.InBufferCount
-        Return nInBufferCount
+        Return tmpMsComm.InBufferCount
     End Function
     '*******************************************************************
     '* 取得寫入緩衝區字元的個數
     '* '*******************************************************************
     Function GetOutBufferChars(ByVal tmpMsComm As AxMSCommLib.AxMSComm) As Integer
-        Dim nOutBufferCount As Integer
-
-        nOutBufferCount = tmpMsComm.OutBufferCount
-        Return nOutBufferCount
+        Return tmpMsComm.OutBufferCount
     End Function
     '*******************************************************************
     '* 讀取資料，先利用InBufferCount檢查讀入緩衝區是否有資料.
     '* '*******************************************************************
     Function ReceiveData(ByVal tmpMsComm As AxMSCommLib.AxMSComm) As String
-        Dim sInputExp As String
         Dim bytOutput() As Byte
         ' Input is read only when bytes are waiting. An empty buffer gives "".
         If tmpMsComm.InBufferCount <= 0 Then Return Space(0) '如果緩衝區沒有資料，傳回空字串"",函式結束.
         ' The cast needs Input to return a byte array, so the control must be in binary input
         ' mode.
         bytOutput = CType(tmpMsComm.Input, Byte())  '將資料讀入bye array
-        Dim strRtn As String
         ' ASCII decoding turns every byte above 127 into "?".
-        strRtn = System.Text.Encoding.ASCII.GetString(bytOutput)
-        sInputExp = strRtn
-        ReceiveData = sInputExp                              '傳回資料字串
+        ReceiveData = System.Text.Encoding.ASCII.GetString(bytOutput) '傳回資料字串
     End Function
 
     '*******************************************************************
@@ -163,47 +151,25 @@ Error_Occured:
 
     Public Function GetCommID(ByVal tmpMsComm As AxMSCommLib.AxMSComm) As Integer
 
-        Dim _rv As Integer
-
-        _rv = tmpMsComm.CommID
-
-        Return _rv
+        Return tmpMsComm.CommID
 
     End Function
 
     Public Function GetFlagFromCTS(ByVal tmpMsComm As AxMSCommLib.AxMSComm) As Boolean
 
-        Dim _rv As Boolean
-        Dim _temp As Boolean
-
-        _temp = tmpMsComm.CTSHolding
-        _rv = _temp
-
-        Return _rv
+        Return tmpMsComm.CTSHolding
 
     End Function
 
     Public Function GetFlagFromCD(ByVal tmpMsComm As AxMSCommLib.AxMSComm) As Boolean
 
-        Dim _rv As Boolean
-        Dim _temp As Boolean
-        _temp = tmpMsComm.CDHolding
-
-        _rv = _temp
-
-        Return _rv
+        Return tmpMsComm.CDHolding
 
     End Function
 
     Public Function GetFlagFromDSR(ByVal tmpMsComm As AxMSCommLib.AxMSComm) As Boolean
 
-        Dim _rv As Boolean
-        Dim _temp As Boolean
-
-        _temp = tmpMsComm.DSRHolding
-        _rv = _temp
-
-        Return _rv
+        Return tmpMsComm.DSRHolding
 
     End Function
 
