@@ -158,7 +158,7 @@ Partial Public Class CommSMS
             m_ErrorCode = 1
             m_CommTimeOut = 1
             m_CommRetry = 3
-            m_SlaveID = 247
+            m_SlaveID = DefaultSlaveID
         End If
 
         If Result = True And m_ModemType <> "" Then
@@ -442,7 +442,7 @@ Partial Public Class CommSMS
         Const mSendLen As Integer = 4
         Const mRecvLen As Integer = 6
         Dim SendData() As Byte
-        Dim RecvData(6) As Byte
+        Dim RecvData(mRecvLen) As Byte
         Dim SendSuccess As Boolean
         SendSuccess = False
 
@@ -499,7 +499,7 @@ Partial Public Class CommSMS
         Const mSendLen As Integer = 4
         Const mRecvLen As Integer = 6
         Dim SendData() As Byte
-        Dim RecvData(6) As Byte
+        Dim RecvData(mRecvLen) As Byte
         Dim SendSuccess As Boolean
         SendSuccess = False
 
@@ -558,7 +558,7 @@ Partial Public Class CommSMS
         Const mSendLen As Integer = 4
         Const mRecvLen As Integer = 6
         Dim SendData() As Byte
-        Dim RecvData(6) As Byte
+        Dim RecvData(mRecvLen) As Byte
         Dim SendSuccess As Boolean
         SendSuccess = False
 
@@ -599,7 +599,7 @@ Partial Public Class CommSMS
         Const mSendLen As Integer = 4
         Const mRecvLen As Integer = 6
         Dim SendData() As Byte
-        Dim RecvData(6) As Byte
+        Dim RecvData(mRecvLen) As Byte
         Dim SendSuccess As Boolean
         SendSuccess = False
 
@@ -897,7 +897,7 @@ Partial Public Class CommSMS
         Const mSendLen As Integer = 6
         Const mRecvLen As Integer = 6
         Dim SendData() As Byte
-        Dim RecvData(6) As Byte
+        Dim RecvData(mRecvLen) As Byte
         Dim tmpByte As Integer
         Dim tmpIndex As Integer
         Dim SendSuccess As Boolean
@@ -962,7 +962,7 @@ Partial Public Class CommSMS
         Dim SMSBytes() As Byte
         Dim SendLen As Integer
         Dim SendData() As Byte
-        Dim RecvData(6) As Byte
+        Dim RecvData(mRecvLen) As Byte
         Dim tmp_TotalLength As Integer
         Dim tmpIndex As Integer
         Dim SendSuccess As Boolean
@@ -1032,10 +1032,10 @@ Partial Public Class CommSMS
         SendData(4) = &H0
         SendData(5) = &H0
         SendData(6) = &H1
-        Dim tmpModelID As String
-        tmpModelID = CommSMSMain.SendCommand(mForm.Comm, SendData, mSendLen, RecvData, mRecvLen, _
+        Dim SendSuccess As Boolean
+        SendSuccess = CommSMSMain.SendCommand(mForm.Comm, SendData, mSendLen, RecvData, mRecvLen, _
                                    m_CommTimeOut, m_CommRetry, False)
-        If tmpModelID Then
+        If SendSuccess Then
             Select Case RecvData(4)
                 Case &H40
                     DeviceModelID = "40"
@@ -1221,7 +1221,7 @@ Partial Public Class CommSMS
         Const mRecvLen As Integer = 1000
         Dim SendSuccess As Boolean
         Dim SendData() As Byte
-        Dim RecvData(1000) As Byte
+        Dim RecvData(mRecvLen) As Byte
         Dim RecvDataArray(1000) As Byte
         Dim RecvLen As Integer
         Dim ArrayDataLength As Integer
