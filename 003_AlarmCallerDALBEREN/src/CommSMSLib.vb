@@ -1323,13 +1323,13 @@ Partial Public Class CommSMS
         Dim PartNum As Integer
         Dim tmpArray As Object
         Dim tmpArraySize As Integer
-        Dim tmpDebugArray(255) As String
-        Dim TempPhoneNo As String
+        Dim tmpReplyParts(255) As String
+        Dim DataCodingScheme As String
 
         Dim tmpCode As String
         Dim AllString As String
         Dim AllMsgLenStr As String
-        Dim AllMsgStr As String
+        Dim DataCodingSchemeStr As String
         Dim StatusStr As String
         Dim GSMAllMsgStr As String
         Dim SMSDateStr As String
@@ -1344,7 +1344,7 @@ Partial Public Class CommSMS
         StatusStr = Space(0)
         tmpCode = Space(0)
         SMSDateStr = Space(0)
-        TempPhoneNo = Space(0)
+        DataCodingScheme = Space(0)
         GSMAllMsgStr = Space(0)
         MessageStr = Space(0)
         On Error GoTo CatchError
@@ -1413,16 +1413,16 @@ Partial Public Class CommSMS
         ' Splitting the whole reply on commas puts the data coding scheme at index 8 for received
         ' messages. For stored outgoing ones it is at index 6, since those lack the two timestamp
         ' parts. A shorter reply ends in CatchError.
-        tmpDebugArray = Split(AllString, ",")
+        tmpReplyParts = Split(AllString, ",")
 
-        tmpArraySize = tmpDebugArray.Length
+        tmpArraySize = tmpReplyParts.Length
         Select Case StatusStr
             Case "UNSENT", "SENT"
-                AllMsgStr = tmpDebugArray(6)
-                GSMASCIIUtil.GSMCode2Unicode(AllMsgStr, TempPhoneNo, tmpCode)
+                DataCodingSchemeStr = tmpReplyParts(6)
+                GSMASCIIUtil.GSMCode2Unicode(DataCodingSchemeStr, DataCodingScheme, tmpCode)
             Case "UNREAD", "READ"
-                AllMsgStr = tmpDebugArray(8)
-                GSMASCIIUtil.GSMCode2Unicode(AllMsgStr, TempPhoneNo, tmpCode)
+                DataCodingSchemeStr = tmpReplyParts(8)
+                GSMASCIIUtil.GSMCode2Unicode(DataCodingSchemeStr, DataCodingScheme, tmpCode)
         End Select
 
         ' Drops the last 8 positions: the CR LF ending the body and the CR LF OK CR LF terminator.
@@ -1451,7 +1451,7 @@ Partial Public Class CommSMS
         If GSMASCIIUtil.GSMCode2Unicode(AllString, MessageStr, tmpCode) = True Then
             ' 0 is the GSM default alphabet, and the body length must equal the declared length. 8
             ' is UCS2, and the body is hex decoded without a length check. Any other value fails.
-            Select Case TempPhoneNo
+            Select Case DataCodingScheme
                 Case "0"
                     If Len(MessageStr) <> CDbl(GSMAllMsgStr) Then
                         IsPackageEnough = False
