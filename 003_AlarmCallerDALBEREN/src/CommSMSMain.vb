@@ -19,7 +19,6 @@ Module CommSMSMain
 
         Dim nRead As Integer = 0
         Dim tmpDate As Date = Now
-        Dim i As Integer
         Dim tmpBuffer() As Byte
 
         tmpMsComm.InputLen = 1
@@ -101,8 +100,6 @@ Errorhandler:
 
         Dim CRC1 As Integer
         Dim CRC2 As Integer
-        Dim anACK(2) As Byte
-        Dim i As Integer
         Dim nRead As Integer
         Dim nRetry As Integer
         Dim TimeOut As Integer
@@ -207,7 +204,6 @@ Errorhandler:
 
     Public Function ByteToStr(ByRef aData() As Byte, ByRef tmpStr As String, ByVal nData As Integer) As Integer
 
-        Dim i As Integer
 
         ' The buffer has room for nData characters plus a terminator.
         tmpStr = Space(nData + 1)
@@ -222,9 +218,7 @@ Errorhandler:
 
         Dim CRC1 As Integer
         Dim CRC2 As Integer
-        Dim anACK(2) As Byte
         Dim i As Integer
-        Dim n As Integer
         Dim nRead As Integer
         Dim nRetry As Integer
         Dim TimeOut As Integer
@@ -233,10 +227,7 @@ Errorhandler:
         Dim IsValidData As Boolean
         Dim nSubLen As Integer
         Dim tmpStr As String
-        Dim tmpSubBuffer(), aATCommandResponseData(1000) As Byte
-        Dim tmpArr() As Byte
-        Dim aContinueData(5) As Byte
-        Dim tmpValue As Integer
+        Dim tmpSubBuffer() As Byte
         Dim IsAdditonalData As Boolean
 
 
@@ -416,10 +407,8 @@ Errorhandler:
     Public Function GetDeviceData(ByRef tmpMsComm As AxMSCommLib.AxMSComm, ByRef aData() As Byte, ByVal aData_l As Integer, ByRef aRspData() As Byte, ByRef aRspData_l As Integer, ByVal tmpTimeout As Integer, ByVal tmpRetry As Integer) As Boolean
 
         Dim i As Integer
-        Dim anACK(2) As Byte
         Dim CRC1 As Integer
         Dim CRC2 As Integer
-        Dim n As Integer
         Dim nRead As Integer
         Dim nRetry As Integer
         Dim TimeOut As Integer
@@ -428,10 +417,7 @@ Errorhandler:
         Dim IsValidData As Boolean
         Dim nSubLen As Integer
         Dim tmpStr As String
-        Dim tmpSubBuffer(), aPIRData(256) As Byte
-        Dim tmpArr() As Byte
-        Dim aContinueData(5) As Byte
-        Dim tmpValue As Integer
+        Dim tmpSubBuffer() As Byte
         Dim IsAdditonalData As Boolean
 
         ReDim tmpSubBuffer(5)

@@ -4,7 +4,7 @@ Module FileUtil
     ''' </summary>
     Public Function CreateTempFile(Optional ByVal FileContent As String = Nothing) As String
 
-        Dim FSO, TestFolder, tmpFile, NewFilename, fileobj, Folder
+        Dim FSO, NewFilename, fileobj, Folder
         FSO = CreateObject("Scripting.FileSystemObject")
         Folder = FSO.GetFolder(My.Application.Info.DirectoryPath)
         NewFilename = FSO.GetTempName() 'File name
@@ -20,7 +20,7 @@ Module FileUtil
     End Function
 
     Public Function CreateFolder(ByVal DirPath As String) As Boolean
-        Dim FSO, TestFolder
+        Dim FSO
         FSO = CreateObject("Scripting.FileSystemObject")
         On Error GoTo Folder_Error
         ' A relative path is resolved against the current directory.
@@ -44,7 +44,7 @@ Folder_Error:
     ''' below it. Example: for C:\a\b\c with C:\a present, it creates C:\a\b, then C:\a\b\c.
     ''' </summary>
     Public Function CreateFolderX(ByVal DirPath As String) As Boolean
-        Dim FSO, TestFolder
+        Dim FSO
         Dim i As Integer
         Dim j As Integer
         Dim Path As String
@@ -80,7 +80,7 @@ Folder_Error:
             If IsFolderExist(TmpPath(i)) Then
                 For j = i + 1 To UBound(PathX)
                     ' A failed level ends the function with the default value False.
-                    If CreateFolder((TmpPath(j))) = False Then
+                    If CreateFolder(TmpPath(j)) = False Then
                         Exit Function
                     End If
                 Next

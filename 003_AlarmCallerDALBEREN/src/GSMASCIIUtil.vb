@@ -19,7 +19,6 @@ Module GSMASCIIUtil
         GSMCode2Unicode = False
 
         Dim tmpASCIICodeBytes() As Byte
-        Dim ReturnValue As Integer
 
         ' This overload does no GSM mapping. It only round-trips through ASCII, which turns
         ' non-ASCII characters into "?".

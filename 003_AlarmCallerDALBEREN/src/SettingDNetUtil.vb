@@ -12,7 +12,6 @@ Module SettingDNetUtil
         Dim blnSectionFound As Boolean
         Dim strKey As String = Space(0)
         Dim strLine As String
-        Dim strTmp As String
         Dim strValue As String = Space(0)
         Dim strTmp2 As String
         Dim strTmp3 As String
@@ -32,8 +31,6 @@ Module SettingDNetUtil
         blnKeyFound = False
         blnSectionFound = False
         For Each strLine In aryLineText
-            strTmp = Trim(strLine)
-            strTmp = strLine.ToUpper
             ' Empty lines are skipped before any section or key matching.
             If Len(strLine) > 0 Then
 
@@ -87,7 +84,6 @@ Module SettingDNetUtil
         Dim oldstrValue As String
         Dim strKey As String = Space(0)
         Dim strLine As String
-        Dim strTmp As String
         Dim strValue As String = Space(0)
         Dim strTmp2 As String
         Dim strRemark As String = Space(0)
@@ -112,7 +108,6 @@ Module SettingDNetUtil
         For i = aryLineText.GetLowerBound(0) To aryLineText.GetUpperBound(0)
             strLine = aryLineText(i)
             strLine = Trim(strLine)
-            strTmp = strLine.ToUpper()
             If Len(strLine) > 0 Then
 
                 If blnSectionFound = False Then
