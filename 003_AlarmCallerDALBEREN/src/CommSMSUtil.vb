@@ -128,13 +128,9 @@ Error_Occured:
     '* 回傳傳送緩衝區尚未有多少空間
     '*******************************************************************
     Public Function GetFreeOutputBufferSize(ByVal tmpMsComm As AxMSCommLib.AxMSComm) As Integer
-        Dim iFree As Integer
-
         ' The free space is narrowed to Short. For example, OutBufferSize 512 with 100 queued
         ' gives 412. A result above 32767 throws an OverflowException.
-        iFree = CShort(tmpMsComm.OutBufferSize - tmpMsComm.OutBufferCount)
-
-        GetFreeOutputBufferSize = iFree
+        Return CShort(tmpMsComm.OutBufferSize - tmpMsComm.OutBufferCount)
     End Function
 
     ''' <summary>

@@ -117,7 +117,6 @@ Module StrTxtAryDNetUtil
     Public Function Txt2Ary(tmpTxtFilePath As String) As String()
 
         Dim str As String
-        Dim ary() As String
 
         If File.Exists(tmpTxtFilePath) = False Then
             Return Nothing
@@ -128,8 +127,7 @@ Module StrTxtAryDNetUtil
                 Return Nothing
 
             Else
-                ary = str2ary(str)
-                Return ary
+                Return str2ary(str)
 
             End If
         End If
