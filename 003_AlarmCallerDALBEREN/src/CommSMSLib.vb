@@ -13,6 +13,7 @@ Partial Public Class CommSMS
     ''' Set only by CheckStatus: 0 when the +CPIN reply holds READY, otherwise -1.
     ''' </summary>
     Private m_Status As Integer '0 means OK
+    Private Const DefaultSlaveID As Integer = 247
     Private m_SlaveID As Integer
     Public m_CommTimeOut As Integer
     Public m_CommRetry As Integer
@@ -44,7 +45,7 @@ Partial Public Class CommSMS
         End If
         m_CommTimeOut = 1
         m_CommRetry = 3
-        m_SlaveID = 247
+        m_SlaveID = DefaultSlaveID
         Dim strAbsPath As String
         strAbsPath = fso.GetAbsolutePathName(My.Application.Info.DirectoryPath)
         m_DebugLogFilePath = fso.GetParentFolderName(strAbsPath) & "\Debug.log"
@@ -130,7 +131,6 @@ Partial Public Class CommSMS
     ''' not open. While a modem type is set, it also returns False if AT+CMEE=1 gets no OK.
     ''' </summary>
     Public Function Initialize(ByVal CommPort As Integer, ByVal CommSetting As String) As Boolean
-        Const DefaultSlaveID As Integer = 247
         Dim Result As Boolean
         Dim strTempModemModelName As String
         Result = False
@@ -196,17 +196,13 @@ Partial Public Class CommSMS
         Dim tmpAtCmdSMS1 As String
         Dim tmpAtCmdSMS2 As String
         Dim SMSLength As Integer
-        Dim tmp_PhoneNo As String
-        Dim tmp_FmSMSStr As String
         tmpATCommandResult = Space(0)
-        tmp_PhoneNo = tmpPhoneNo
-        tmp_FmSMSStr = tmpMessage
 
         If Not mForm.Comm.PortOpen Then
             SendSMS = False
             m_ErrorCode = 1
             Exit Function
-        ElseIf Len(Trim(tmp_PhoneNo)) = 0 Then
+        ElseIf Len(Trim(tmpPhoneNo)) = 0 Then
             If CommSMSGlobal.DebugMode > 0 Then
                 MsgBox("電話號碼不得為空白!", MsgBoxStyle.Critical, "傳送訊息")
             End If
@@ -214,13 +210,13 @@ Partial Public Class CommSMS
             m_ErrorCode = 7
             Exit Function
         End If
-        If tmp_FmSMSStr.Length = 0 Then
+        If tmpMessage.Length = 0 Then
             SendSMS = False
             m_ErrorCode = 6
             Exit Function
         Else
             If tmpIsUnicode = False Then
-                If SIMUtil.IsAsciiText(tmp_FmSMSStr) = False Then
+                If SIMUtil.IsAsciiText(tmpMessage) = False Then
                     SendSMS = False
                     m_ErrorCode = 10
                     Exit Function
@@ -228,9 +224,9 @@ Partial Public Class CommSMS
             End If
 
             If tmpIsUnicode Then
-                tmpByte = System.Text.Encoding.Unicode.GetBytes(tmp_FmSMSStr)
+                tmpByte = System.Text.Encoding.Unicode.GetBytes(tmpMessage)
             Else
-                tmpByte = System.Text.Encoding.ASCII.GetBytes(tmp_FmSMSStr)
+                tmpByte = System.Text.Encoding.ASCII.GetBytes(tmpMessage)
             End If
             If CommSMSGlobal.DebugMode > 0 Then
                 MsgBox("UBound =" & UBound(tmpByte) & "lBound=" & LBound(tmpByte))
@@ -268,7 +264,7 @@ Partial Public Class CommSMS
                 End If
             End If
             '*************
-            SMSLength = Len(tmp_PhoneNo)
+            SMSLength = Len(tmpPhoneNo)
             '-----------------------
             tmpATCommand = "AT+CMGF=1"
 
@@ -325,7 +321,7 @@ Partial Public Class CommSMS
             ' 0 To m_CommRetry runs CommRetry + 1 submissions (4 with the default 3), each with
             ' its own inner retries in SendATCommand. The first OK ends the loop.
             For RetryLoop = 0 To m_CommRetry
-                tmpATCommand = "AT+CMGS=""" & tmp_PhoneNo & """"
+                tmpATCommand = "AT+CMGS=""" & tmpPhoneNo & """"
                 result = SendATCommand(tmpATCommand, tmpATCommandResult, tmpATCommandRetryCnt, m_CommRetry, "", _
                                        m_CommTimeOut, vbCr, True, ">", "", 0, True, m_ModemType)
 
@@ -427,7 +423,6 @@ Partial Public Class CommSMS
 
 #Region "Private Routine"
     Private Function ClearAllSMSOnSIM() As Boolean
-        Dim RecvData(6) As Byte
         Dim SendSuccess As Boolean
         SendSuccess = False
         If SendSuccess Then
@@ -483,7 +478,6 @@ Partial Public Class CommSMS
 
 
     Private Function ClearPhoneBookOnSIM() As Boolean
-        Dim RecvData(6) As Byte
         Dim SendSuccess As Boolean
         SendSuccess = False
 
@@ -584,7 +578,6 @@ Partial Public Class CommSMS
     End Function
 
     Private Function DeletePhoneNoOnSIM(ByVal Index As Integer) As Boolean
-        Dim RecvData(6) As Byte
         Dim SendSuccess As Boolean
         SendSuccess = False
         If SendSuccess Then
@@ -790,7 +783,6 @@ Partial Public Class CommSMS
     ''' cannot parse is retried up to CommRetry times.
     ''' </summary>
     Private Function ReadSMSFromSIM(ByVal Index As Integer, ByRef SMSDate As Date, ByRef SMS As String, ByRef PhoneNo As String, Optional ByRef SMSStatus As String = "") As Boolean
-        Dim tmpArray(255) As String
         Dim result As Boolean
         Dim tmpATCommand As String
         Dim tmpATCommandResult As String
@@ -838,9 +830,7 @@ Partial Public Class CommSMS
         Dim SMSBytes() As Byte
         Dim RecvLen As Integer
         Dim SendData() As Byte
-        Dim TmpArray(5) As String
         Const mSendLen As Integer = 4
-        Dim tmpArray2(255) As String
         Dim result As Boolean
         Dim tmpRecvdataLength As Integer
         Dim RecvLoop As Integer
@@ -882,7 +872,6 @@ Partial Public Class CommSMS
     End Function
 
     Private Function WritePhoneNoToSIM(ByVal Index As Integer, ByVal PhoneNo As String, Optional ByRef Position As Integer = 0) As Boolean
-        Dim RecvData(6) As Byte
         Dim SendSuccess As Boolean
         SendSuccess = False
         'Return value 
@@ -891,22 +880,21 @@ Partial Public Class CommSMS
     ''' <summary>
     ''' Frame layout: byte 4 is the index, byte 5 the number length + 4, bytes 6 and 7 zero, byte 8
     ''' the number length, byte 9 the index again, and the number characters start at byte 10. For
-    ''' 12345: tmpByte is 14, byte 5 = 9, byte 8 = 5, digits in bytes 10 to 14, array 0 to 16.
+    ''' 12345: SendLen is 14, byte 5 = 9, byte 8 = 5, digits in bytes 10 to 14, array 0 to 16.
     ''' </summary>
     Private Function WritePhoneNoToNVRAM(ByVal Index As Integer, ByVal PhoneNo As String, Optional ByRef Position As Integer = 0) As Boolean
-        Const mSendLen As Integer = 6
         Const mRecvLen As Integer = 6
         Dim SendData() As Byte
         Dim RecvData(mRecvLen) As Byte
-        Dim tmpByte As Integer
+        Dim SendLen As Integer
         Dim tmpIndex As Integer
         Dim SendSuccess As Boolean
         Dim tmpTotalLength As Integer
         SendSuccess = False
 
         tmpTotalLength = Len(PhoneNo)
-        tmpByte = tmpTotalLength + 9
-        ReDim SendData(tmpByte + 2) ' 0 ~ 6
+        SendLen = tmpTotalLength + 9
+        ReDim SendData(SendLen + 2) ' 0 ~ 6
         SendData(1) = m_SlaveID
         SendData(2) = &H50 '80
         SendData(3) = &H43 '67
@@ -922,7 +910,7 @@ Partial Public Class CommSMS
             ' OverflowException.
             SendData(9 + tmpIndex) = Asc(Mid(PhoneNo, tmpIndex, 1))
         Next
-        SendSuccess = CommSMSMain.SendCommand(mForm.Comm, SendData, tmpByte, RecvData, mRecvLen, _
+        SendSuccess = CommSMSMain.SendCommand(mForm.Comm, SendData, SendLen, RecvData, mRecvLen, _
                                    m_CommTimeOut, m_CommRetry, False)
 
         'Return Value 
@@ -945,7 +933,6 @@ Partial Public Class CommSMS
         WritePhoneNoToNVRAM = SendSuccess
     End Function
     Private Function WriteSMSToSIM(ByVal Index As Integer, ByVal SMS As String) As Boolean
-        Dim RecvData(6) As Byte
         Dim SendSuccess As Boolean
         SendSuccess = False
         'Return value 
@@ -1056,7 +1043,6 @@ Partial Public Class CommSMS
         Dim tmpByte() As Byte
         Dim tmpATCommandLength As Integer
         Dim tmpIndex As Integer
-        Const mSendLen As Integer = 7
         Const mRecvLen As Integer = 5
         Dim SendLen As Integer
         Dim SendData() As Byte
@@ -1105,10 +1091,8 @@ Partial Public Class CommSMS
     ''' Same frame as the string overload, with the caller's bytes sent unchanged.
     ''' </summary>
     Private Function ATCommandPassthrough(ByVal tmpATCommandBytes() As Byte) As Boolean
-        Dim tmpByte() As Byte
         Dim tmpATCommandLength As Integer
         Dim tmpIndex As Integer
-        Const mSendLen As Integer = 7
         Const mRecvLen As Integer = 5
         Dim SendLen As Integer
         Dim SendData() As Byte
@@ -1121,8 +1105,7 @@ Partial Public Class CommSMS
             Exit Function
         End If
 
-        tmpByte = tmpATCommandBytes
-        tmpATCommandLength = UBound(tmpByte) + 1
+        tmpATCommandLength = UBound(tmpATCommandBytes) + 1
         tmp_TotalLength = mRecvLen
 
         SendLen = tmpATCommandLength + 5
@@ -1134,7 +1117,7 @@ Partial Public Class CommSMS
         SendData(5) = tmpATCommandLength Mod 256
 
         For tmpIndex = 0 To tmpATCommandLength - 1
-            SendData(6 + tmpIndex) = tmpByte(tmpIndex)
+            SendData(6 + tmpIndex) = tmpATCommandBytes(tmpIndex)
         Next
 
         SendSuccess = CommSMSMain.SendCommand(mForm.Comm, SendData, SendLen, RecvData, tmp_TotalLength, _
@@ -1685,7 +1668,6 @@ CatchError:
     ''' the log size. CR and LF become &lt;CR&gt; and &lt;LF&gt; so each entry stays on one line.
     ''' </summary>
     Private Sub SaveDebugInfo(ByVal DebugString As String)
-        Dim fso As New Scripting.FileSystemObject
         If Not IsDebugMode Then Exit Sub
         Dim tmpInfoStr As String
         tmpInfoStr = Space(0)
