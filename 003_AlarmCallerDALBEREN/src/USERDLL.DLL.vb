@@ -51,7 +51,7 @@ Module CommSMSGlobal
 		Dim TcfFilePath As String 'Tcf檔路徑
 		Dim SendGroupName As String '傳送群組
 		Dim IsUnicodeSMS As Boolean 'True: Use UnicodeSMS False:PlainText
-		Dim SendSMS_Renamed As String '傳送中文訊息
+		Dim SendSMS As String '傳送中文訊息
 		Dim IsDisableLogFile As Boolean 'True: Disable Log file.
 		Dim LogFilePath As String 'Log file path
 		Dim ComPort As Integer 'Comm Port
